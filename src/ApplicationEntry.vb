@@ -1,5 +1,5 @@
 Imports System.Windows.Forms
-Imports iTong.CoreFoundation
+Imports quameVik.CoreFoundation
 Imports Microsoft.VisualBasic.FileIO
 Imports Microsoft.Win32
 
