@@ -14,7 +14,7 @@ Public Class Folder
     Public Shared Property AppType As RunType = RunType.quameVik
 
     ' 数据目录，如 %AppData%\quameVik
-    Public Shared ReadOnly Property AppFolder As String
+    Private Shared ReadOnly Property AppFolder As String
         Get
             Return Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), AppType.ToString())
         End Get

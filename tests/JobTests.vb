@@ -1,6 +1,7 @@
 Public Class JobTests
     Private Const LayersKey As String = "home/.mono/registry/CurrentUser/software/microsoft/windows nt/currentversion/appcompatflags/layers"
 
+    ' 事先建好注册表项（Mono把HKCU放在$HOME/.mono/registry）
     Private Function MakeLayersKey(ByVal strAppFolder As String) As String
         Dim strKey As String = Path.Combine(strAppFolder, LayersKey)
         Directory.CreateDirectory(strKey)
@@ -29,6 +30,7 @@ Public Class JobTests
         Dim strApp As String = NewAppFolder()
         Dim strValues As String = MakeLayersKey(strApp)
         RunFensaVia(strApp, "")
+        Assert.Contains("RUNASADMIN", File.ReadAllText(strValues))
 
         Assert.Equal(0, RunFensaVia(strApp, "/clear"))
 
