@@ -2,6 +2,7 @@ Imports System.Windows.Forms
 Imports quameVik.CoreFoundation
 Imports Microsoft.VisualBasic.FileIO
 Imports Microsoft.Win32
+Imports System.Runtime.InteropServices
 
 Module ApplicationEntry
     Public Sub Main()
@@ -12,7 +13,7 @@ Module ApplicationEntry
             End If
 
             '获取命令行参数
-            Dim args As String = My.Application.CommandLineArgs(0).ToLower()
+            Dim args As String = If(My.Application.CommandLineArgs.Count > 0, My.Application.CommandLineArgs(0).ToLower(), "")
             Select Case args
                 Case "/repair"
                     '修复程序
@@ -33,7 +34,7 @@ Module ApplicationEntry
         Try
             '检查系统如果是windows vista及以上，检查注册表，将程序设置成管理员启动
             '检查目录下的主程序，设置成管理员启动，带/clear参数时则清空
-            If Val(Left(My.Computer.Info.OSVersion, 1)) >= 6 Then
+            If Val(My.Computer.Info.OSVersion) >= 6 Then
                 Dim strPath As String = My.Application.Info.DirectoryPath.TrimEnd("\"c)
                 Dim strFilePath As String
                 Dim strFileName As String = MainProcessName
@@ -54,8 +55,9 @@ Module ApplicationEntry
     Private Sub SetRunAsAdmin(appPath As String)
         If My.Computer.FileSystem.FileExists(appPath) Then
             Try
-                Dim regKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", True)
-                regKey.SetValue(appPath, "RUNASADMIN")
+                Using regKey As RegistryKey = Registry.CurrentUser.CreateSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers")
+                    regKey.SetValue(appPath, "RUNASADMIN")
+                End Using
             Catch ex As Exception
 
             End Try
@@ -64,8 +66,9 @@ Module ApplicationEntry
 
     Private Sub ClearRunAsAdmin(appPath As String)
         Try
-            Dim regKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", True)
-            regKey.DeleteValue(appPath)
+            Using regKey As RegistryKey = Registry.CurrentUser.OpenSubKey("Software\Microsoft\Windows NT\CurrentVersion\AppCompatFlags\Layers", True)
+                regKey.DeleteValue(appPath)
+            End Using
         Catch ex As Exception
 
         End Try
@@ -150,7 +153,7 @@ Module ApplicationEntry
                         System.IO.File.Move(strTempFile, strKBFile)
                     End If
                 End If
-                If System.IO.File.Exists(strKBFile) Then
+                If System.IO.File.Exists(strKBFile) AndAlso CheckPatchSigned(strKBFile) Then
                     GetOperateActionInfo(ModelKey.TroubleShooting, ActionDataType.WindowsPatch_Start, FunctionSucceed.成功)
                     Common.LogException("<<开始安装：" & strKBFile)
                     PostProtobuf()
@@ -181,7 +184,7 @@ Module ApplicationEntry
                         End If
                     End If
                 Else
-                    '补丁下载失败，提示用户
+                    '补丁下载失败或签名校验未通过，提示用户
                     GetOperateActionInfo(ModelKey.TroubleShooting, ActionDataType.WindowsPatch_Start, FunctionSucceed.失败)
                 End If
             Catch ex As Exception
@@ -268,9 +271,63 @@ Module ApplicationEntry
             Common.LogException(ex.ToString, "GetOSBit")
             strValue = ""
         End Try
-        WmiAll = Nothing
-        wmiSelect = Nothing
+        WmiAll.Dispose()
+        wmiSelect.Dispose()
         Return strValue
+    End Function
+
+    <StructLayout(LayoutKind.Sequential, CharSet:=CharSet.Unicode)>
+    Private Structure WinTrustFileInfo
+        Public cbStruct As Integer
+        Public pcwszFilePath As String
+        Public hFile As IntPtr
+        Public pgKnownSubject As IntPtr
+    End Structure
+
+    <StructLayout(LayoutKind.Sequential)>
+    Private Structure WinTrustData
+        Public cbStruct As Integer
+        Public pPolicyCallbackData As IntPtr
+        Public pSIPClientData As IntPtr
+        Public dwUIChoice As Integer
+        Public fdwRevocationChecks As Integer
+        Public dwUnionChoice As Integer
+        Public pFile As IntPtr
+        Public dwStateAction As Integer
+        Public hWVTStateData As IntPtr
+        Public pwszURLReference As IntPtr
+        Public dwProvFlags As Integer
+        Public dwUIContext As Integer
+        Public pSignatureSettings As IntPtr
+    End Structure
+
+    Private Declare Function WinVerifyTrust Lib "wintrust.dll" (ByVal hwnd As IntPtr, ByRef pgActionID As Guid, ByRef pWVTData As WinTrustData) As Integer
+
+    ''' <summary>
+    ''' 检查补丁文件的数字签名，未通过的文件删除，下次重新下载
+    ''' </summary>
+    Private Function CheckPatchSigned(ByVal strFile As String) As Boolean
+        Dim bSigned As Boolean = False
+        Dim fileInfo As New WinTrustFileInfo With {.pcwszFilePath = strFile}
+        fileInfo.cbStruct = Marshal.SizeOf(fileInfo)
+        Dim ptrFile As IntPtr = Marshal.AllocHGlobal(fileInfo.cbStruct)
+        Marshal.StructureToPtr(fileInfo, ptrFile, False)
+        Try
+            ' 不显示界面(WTD_UI_NONE)，校验文件(WTD_CHOICE_FILE)
+            Dim trustData As New WinTrustData With {.dwUIChoice = 2, .dwUnionChoice = 1, .pFile = ptrFile}
+            trustData.cbStruct = Marshal.SizeOf(trustData)
+            ' WINTRUST_ACTION_GENERIC_VERIFY_V2
+            bSigned = (WinVerifyTrust(IntPtr.Zero, New Guid("00AAC56B-CD44-11d0-8CC2-00C04FC295EE"), trustData) = 0)
+            If Not bSigned Then
+                System.IO.File.Delete(strFile)
+            End If
+        Catch ex As Exception
+            Common.LogException(ex.ToString(), "CheckPatchSigned")
+        Finally
+            Marshal.DestroyStructure(ptrFile, GetType(WinTrustFileInfo))
+            Marshal.FreeHGlobal(ptrFile)
+        End Try
+        Return bSigned
     End Function
 
 #End Region
@@ -283,23 +340,23 @@ Module ApplicationEntry
     Private Function CheckPatchExist(ByVal strKey As String) As Boolean
         Dim bPatchExist As Boolean = False
         Try
-            Dim mySearch As System.Management.ManagementObjectSearcher = New System.Management.ManagementObjectSearcher("Select * from Win32_QuickFixEngineering")
-
-            If mySearch Is Nothing = False Then
-                For Each ob As System.Management.ManagementObject In mySearch.Get()
-                    If ob Is Nothing = False Then
-                        For Each info As System.Management.PropertyData In ob.Properties
-                            If info.Name Is Nothing Then
-                            ElseIf info.Value Is Nothing = False Then
-                                If String.Compare(info.Name, "HotFixID", True) = 0 AndAlso String.Compare(info.Value.ToString(), strKey, True) = 0 Then
-                                    bPatchExist = True
-                                    Exit Try
+            Using mySearch As System.Management.ManagementObjectSearcher = New System.Management.ManagementObjectSearcher("Select * from Win32_QuickFixEngineering"), myCollection As System.Management.ManagementObjectCollection = mySearch.Get()
+                If mySearch Is Nothing = False Then
+                    For Each ob As System.Management.ManagementObject In myCollection
+                        If ob Is Nothing = False Then
+                            For Each info As System.Management.PropertyData In ob.Properties
+                                If info.Name Is Nothing Then
+                                ElseIf info.Value Is Nothing = False Then
+                                    If String.Compare(info.Name, "HotFixID", True) = 0 AndAlso String.Compare(info.Value.ToString(), strKey, True) = 0 Then
+                                        bPatchExist = True
+                                        Exit Try
+                                    End If
                                 End If
-                            End If
-                        Next
-                    End If
-                Next
-            End If
+                            Next
+                        End If
+                    Next
+                End If
+            End Using
 
         Catch wxc As Exception
             Common.LogException(wxc.ToString(), "CheckPatchExist")

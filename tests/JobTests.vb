@@ -22,7 +22,7 @@ Public Class JobTests
         Dim strXml As String = File.ReadAllText(strValues)
         Assert.Contains("name=""" & Path.Combine(strApp, "quameVik.exe") & """", strXml)
         Assert.Contains(">RUNASADMIN<", strXml)
-        Assert.Contains("Helper.Main System.ArgumentOutOfRangeException", ReadLog(strApp))
+        Assert.False(File.Exists(Path.Combine(strApp, "home/.config/quameVik/Log/Log.txt")))
     End Sub
 
     <Fact>
