@@ -26,7 +26,7 @@ Module ApplicationEntry
 
     Private ReadOnly Property MainProcessName As String
         Get
-            Return CType(Folder.AppType, RunType).ToString() & ".exe"
+            Return Folder.AppType.ToString() & ".exe"
         End Get
     End Property
 
@@ -358,8 +358,8 @@ Module ApplicationEntry
                 End If
             End Using
 
-        Catch wxc As Exception
-            Common.LogException(wxc.ToString(), "CheckPatchExist")
+        Catch ex As Exception
+            Common.LogException(ex.ToString(), "CheckPatchExist")
         End Try
 
         Return bPatchExist

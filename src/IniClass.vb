@@ -61,6 +61,6 @@ Public Class IniClass
             GetFixRedCross = False
         End If
 
-        quameVik.CoreFoundation.Common.Log("FixRedCross" & mConfigPath.ToString())
+        quameVik.CoreFoundation.Common.Log("FixRedCross" & mConfigPath)
     End Function
 End Class
