@@ -390,16 +390,13 @@ Module ApplicationEntry
             actionInfo.searchKey = ""
             actionInfo.devicemodel = ""
             actionInfo.osversion = ""
-            Dim tmp As String = "0"
+            actionInfo.succeed = "0"
             Select Case Succeed
                 Case FunctionSucceed.成功
-                    tmp = "1"
-                    Exit Select
+                    actionInfo.succeed = "1"
                 Case FunctionSucceed.失败
-                    tmp = "2"
-                    Exit Select
+                    actionInfo.succeed = "2"
             End Select
-            actionInfo.succeed = tmp
             If errMsg.Trim().Length = 0 Then
                 errMsg = " "
             End If
